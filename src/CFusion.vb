@@ -9,7 +9,7 @@ Friend Class CFusion
     ''' Any BadCmdException from argument parsing ends up in the usage text. Every other exception
     ''' prints only its message.
     ''' </summary>
-    <STAThread()> Private Shared Sub Main(ByVal args() As String)
+    <STAThread()> Public Shared Sub Main(ByVal args() As String)
         m_objParser = New CParser(args)
         Try
             ' Both -i and -o are required. A missing switch, or one whose value starts with "-",
