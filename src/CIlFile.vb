@@ -23,6 +23,8 @@ Class CIlFile
 
         For i = 0 To Assemblies.GetUpperBound(0)
             Dim startIndex As Integer = fileBuffer.IndexOf(".assembly extern " + Assemblies(i).Name)
+            ' A dependency of a dependency has no extern block in this file, so nothing is cut.
+            If startIndex = -1 Then Continue For
             Dim closeBraceIndex As Integer = GetCloseBraceIndex(fileBuffer, startIndex) + 1
             ' This removes from the directive through its matching closing brace.
             fileBuffer = fileBuffer.Remove(startIndex, closeBraceIndex - startIndex)
