@@ -1,0 +1,24 @@
+Public Class CIlFileTests
+    Private Shared Function IlFile(ByVal text As String) As CIlFile
+        Dim strPath As String = Path.GetTempFileName()
+        File.WriteAllText(strPath, text)
+        Return New CIlFile(strPath)
+    End Function
+
+    <Fact> Public Sub GetNamespacesReturnsEveryBlockWithItsNestedOnes()
+        Dim objFile As CIlFile = IlFile(".assembly A {}" + vbLf + ".namespace A { .namespace A.B { .class X {} } }" + vbLf + ".namespace C {}")
+        Assert.Equal(".namespace A { .namespace A.B { .class X {} } }" + vbLf + ".namespace C {}" + vbLf, objFile.GetNamespaces())
+    End Sub
+
+    <Fact> Public Sub RemoveExternsCutsThroughTheMatchingBraceAndSkipsMissingBlocks()
+        Dim objFile As CIlFile = IlFile(".assembly extern Lib { .ver 1:0:0:0 { } }" + vbLf + ".assembly App {}")
+        objFile.RemoveExterns(New AssemblyName() {New AssemblyName("Lib"), New AssemblyName("LibOfLib")})
+        Assert.Equal(vbLf + ".assembly App {}", objFile.ReadToEnd())
+    End Sub
+
+    <Fact> Public Sub ReplaceExternCallsWithNothingDropsThePrefix()
+        Dim objFile As CIlFile = IlFile("call void [Lib]Lib.C::M() [mscorlib]System.String")
+        objFile.ReplaceExternCalls("Lib", "")
+        Assert.Equal("call void Lib.C::M() [mscorlib]System.String", objFile.ReadToEnd())
+    End Sub
+End Class
