@@ -1,8 +1,13 @@
-Public Class CIlFileTests
-    Private Shared Function IlFile(ByVal text As String) As CIlFile
-        Dim strPath As String = Path.GetTempFileName()
-        File.WriteAllText(strPath, text)
-        Return New CIlFile(strPath)
+Public Class CIlFileTests : Implements IDisposable
+    Private ReadOnly m_path As String = Path.GetTempFileName()
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        File.Delete(m_path)
+    End Sub
+
+    Private Function IlFile(ByVal text As String) As CIlFile
+        File.WriteAllText(m_path, text)
+        Return New CIlFile(m_path)
     End Function
 
     <Fact> Public Sub GetNamespacesReturnsEveryBlockWithItsNestedOnes()
