@@ -22,9 +22,12 @@ Class CIlFile
         Dim i As Integer
 
         For i = 0 To Assemblies.GetUpperBound(0)
-            Dim startIndex As Integer = fileBuffer.IndexOf(".assembly extern " + Assemblies(i).Name)
+            ' The name must end at white space, so "Lib" does not match the block of "LibX".
+            Dim objMatch As Match = Regex.Match(fileBuffer, _
+            "\.assembly extern " + Regex.Escape(Assemblies(i).Name) + "\s")
             ' A dependency of a dependency has no extern block in this file, so nothing is cut.
-            If startIndex = -1 Then Continue For
+            If Not objMatch.Success Then Continue For
+            Dim startIndex As Integer = objMatch.Index
             Dim closeBraceIndex As Integer = GetCloseBraceIndex(fileBuffer, startIndex) + 1
             ' This removes from the directive through its matching closing brace.
             fileBuffer = fileBuffer.Remove(startIndex, closeBraceIndex - startIndex)

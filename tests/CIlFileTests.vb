@@ -15,10 +15,10 @@ Public Class CIlFileTests : Implements IDisposable
         Assert.Equal(".namespace A { .namespace A.B { .class X {} } }" + vbLf + ".namespace C {}" + vbLf, objFile.GetNamespaces())
     End Sub
 
-    <Fact> Public Sub RemoveExternsCutsThroughTheMatchingBraceAndSkipsMissingBlocks()
-        Dim objFile As CIlFile = IlFile(".assembly extern Lib { .ver 1:0:0:0 { } }" + vbLf + ".assembly App {}")
+    <Fact> Public Sub RemoveExternsCutsThroughTheMatchingBraceAndSkipsMissingBlocksAndLongerNames()
+        Dim objFile As CIlFile = IlFile(".assembly extern LibX {}" + vbLf + ".assembly extern Lib { .ver 1:0:0:0 { } }" + vbLf + ".assembly App {}")
         objFile.RemoveExterns(New AssemblyName() {New AssemblyName("Lib"), New AssemblyName("LibOfLib")})
-        Assert.Equal(vbLf + ".assembly App {}", objFile.ReadToEnd())
+        Assert.Equal(".assembly extern LibX {}" + vbLf + vbLf + ".assembly App {}", objFile.ReadToEnd())
     End Sub
 
     <Fact> Public Sub ReplaceExternCallsWithNothingDropsThePrefix()
