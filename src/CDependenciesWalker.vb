@@ -49,10 +49,10 @@ Class CDependenciesWalker
         ' Filter dependencies with exclude.xml
         Dim j As Integer
         For j = 0 To objDependences.GetUpperBound(0)
+            Dim bExclude As Boolean = False
             Try
-                Dim bExclude As Boolean = False
                 ' exclude.xml is reopened for every dependency, relative to the working directory.
-                ' If it is missing, the catch skips list.Add, so that dependency is left out.
+                ' If it is missing, only the -e patterns below filter the dependency.
                 Dim ReadXML As XmlTextReader = New XmlTextReader("exclude.xml")
                 ' With no resolver, external DTDs and entities are not fetched while reading the
                 ' list.
@@ -69,22 +69,23 @@ Class CDependenciesWalker
                         End If
                     End If
                 End While
-                Dim k As Integer
-                For k = 0 To objDependences.GetUpperBound(0)
-                    Dim l As Integer
-                    For l = 0 To listExcludes.Count - 1
-                        If objDependences(j).Name Like CType(listExcludes.Item(l), String) Then
-                            bExclude = True
-                            Exit For
-                        End If
-                    Next
-                Next
-                If bExclude = False Then
-                    list.Add(objDependences(j))
-                End If
+                ReadXML.Close()
             Catch NothingToDo As FileNotFoundException
                 Debug.WriteLine("[Warning] exclude.xml not found")
             End Try
+            Dim k As Integer
+            For k = 0 To objDependences.GetUpperBound(0)
+                Dim l As Integer
+                For l = 0 To listExcludes.Count - 1
+                    If objDependences(j).Name Like CType(listExcludes.Item(l), String) Then
+                        bExclude = True
+                        Exit For
+                    End If
+                Next
+            Next
+            If bExclude = False Then
+                list.Add(objDependences(j))
+            End If
         Next
         Return CType(list.ToArray(GetType(AssemblyName)), AssemblyName())
     End Function

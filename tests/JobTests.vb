@@ -32,6 +32,10 @@ Public Class JobTests : Implements IDisposable
         Assert.DoesNotContain("- Mid", output)
         Dim references As AssemblyName() = [Assembly].LoadFile(Path.Combine(m_work, "Merged.exe")).GetReferencedAssemblies()
         Assert.Contains(references, Function(objName) objName.Name = "Mid")
+        ' Without exclude.xml the -e patterns alone decide.
+        File.Delete(Path.Combine(m_work, "exclude.xml"))
+        output = RunFusion("-i ../lib/Top.exe -o Merged.exe -e mscorlib m?d", m_work, m_lib)
+        Assert.Contains("Getting dependencies [DONE]" + vbLf + "- Low" + vbLf + "Deassembling input", output)
     End Sub
 
     <Fact> Public Sub OutputNameWithoutDotIsReported()
