@@ -40,7 +40,7 @@ Class CDependenciesWalker
             ' Values after -e are read at offsets 1, 2, and so on until GetSwitchParam throws. For
             ' example, "-e A* B" collects A* and B.
             While CFusion.m_objParser.GetSwitchParam("-e", "--exclude", i) <> ""
-                listExcludes.Add(CType(CFusion.m_objParser.GetSwitchParam("-e", "--exclude", i), String))
+                listExcludes.Add(CFusion.m_objParser.GetSwitchParam("-e", "--exclude", i))
                 i += 1
             End While
         Catch BCEx As CParser.BadCmdException
