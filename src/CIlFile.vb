@@ -91,12 +91,12 @@ Class CIlFile
         objOut.Close()
     End Sub
 
-    Public Sub ReplaceExternCalls(ByVal sNamespace As String, ByVal sNewNamespace As String)
+    Public Sub ReplaceExternCalls(ByVal sAssemblyName As String, ByVal sNewAssemblyName As String)
         Dim fileBuffer As String = ReadToEnd()
         ' Only the bracketed form "[Name]" is replaced. An empty new name drops the prefix
         ' entirely.
-        fileBuffer = fileBuffer.Replace("[" + sNamespace + "]", _
-        IIf(sNewNamespace.Length = 0, "", "[" + sNewNamespace + "]"))
+        fileBuffer = fileBuffer.Replace("[" + sAssemblyName + "]", _
+        IIf(sNewAssemblyName.Length = 0, "", "[" + sNewAssemblyName + "]"))
         Dim objOut As New StreamWriter(m_path)
         objOut.Write(fileBuffer)
         objOut.Close()
