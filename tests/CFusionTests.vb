@@ -1,8 +1,8 @@
 ''' <summary>
-''' Jobs 1 and 2 on Top.exe, which calls Mid.dll, which calls Low.dll (tests/data), in lib/, with
+''' Merges Top.exe, which calls Mid.dll, which calls Low.dll (tests/data), in lib/, with
 ''' Fusion.exe run in work/, a folder that holds exclude.xml.
 ''' </summary>
-Public Class JobTests : Implements IDisposable
+Public Class CFusionTests : Implements IDisposable
     Private ReadOnly m_root As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Private ReadOnly m_lib As String = Directory.CreateDirectory(Path.Combine(m_root, "lib")).FullName
     Private ReadOnly m_work As String = Directory.CreateDirectory(Path.Combine(m_root, "work")).FullName
